@@ -1,0 +1,7 @@
+Public Interface ISend
+    Inherits IPlugin
+    ''' <summary>
+    ''' Takes the whole document, so Content and both encodings are available.
+    ''' </summary>
+    Sub Sending(doc As IConvertDocument)
+End Interface

@@ -1,0 +1,3 @@
+Public Partial Class MainWindow
+
+End Class

@@ -1,0 +1,7 @@
+Imports System.Windows
+
+''' <summary>
+''' Pairs with PluginSettingsWindow.xaml through x:Class; namespace and name must match.
+''' </summary>
+Public Class PluginSettingsWindow
+End Class
