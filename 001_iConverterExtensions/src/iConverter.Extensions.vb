@@ -67,7 +67,7 @@ Public MustInherit Class Plugin(Of TSettings As ApplicationSettingsBase)
     ''' </summary>
     Dim _pluginType As Contracts.PluginTypes
 
-    Public ReadOnly Property PluginType As Contracts.PluginTypes Implements Contracts.IPluginMetadata.PluginType
+    Public ReadOnly Property PluginType As Contracts.PluginTypes Implements Contracts.IPlugin.PluginType
         Get
             Return _pluginType
         End Get
@@ -96,10 +96,9 @@ Public MustInherit Class Plugin(Of TSettings As ApplicationSettingsBase)
     End Property
 
     ''' <summary>
-    ''' SmallIcon is not part of IPluginMetadata, so it is reachable only through the Plugin type
-    ''' itself.
+    ''' SmallIcon is part of IPluginMetadata, so the program reads it through the contract.
     ''' </summary>
-    Public ReadOnly Property SmallIcon As Bitmap
+    Public ReadOnly Property SmallIcon As Bitmap Implements Contracts.IPluginMetadata.SmallIcon
         Get
             Return _smallIcon
         End Get
@@ -176,8 +175,8 @@ Public MustInherit Class PostProcessing(Of TSettings As ApplicationSettingsBase)
 
 
     Public Sub New(ByRef provider As PluginProvider(Of TSettings), id As Guid, name As String, description As String, lIcon As Bitmap, sIcon As Bitmap)
-        ' The plugin type is always Processing for this class.
-        MyBase.New(Contracts.PluginTypes.Processing, id, name, description, lIcon, sIcon)
+        ' The plugin type is always PostProcessing for this class.
+        MyBase.New(Contracts.PluginTypes.PostProcessing, id, name, description, lIcon, sIcon)
     End Sub
 
     Public Function GetProcessings() As IEnumerable(Of Contracts.IProcessing) Implements Contracts.IPostProcessing.GetProcessings
@@ -270,7 +269,7 @@ Public MustInherit Class Processor(Of TSettings As ApplicationSettingsBase)
         End Get
     End Property
 
-    Public ReadOnly Property SmallIcon As Bitmap
+    Public ReadOnly Property SmallIcon As Bitmap Implements Contracts.IProcessingMetadata.SmallIcon
         Get
             Return _smallIcon
         End Get

@@ -12,3 +12,14 @@ Public Interface IPostProcessing
     Inherits IPlugin
     Function GetProcessings() As IEnumerable(Of IProcessing)
 End Interface
+
+''' <summary>
+''' Describes one IProcessing step: ID, Name, Description and both icons.
+''' </summary>
+Public Interface IProcessingMetadata
+    Inherits IPluginMetadata
+End Interface
+
+Public Interface IPostProcessingMetadata
+    Inherits IPluginMetadata
+End Interface

@@ -5,3 +5,7 @@ Public Interface ISend
     ''' </summary>
     Sub Sending(doc As IConvertDocument)
 End Interface
+
+Public Interface ISendMetadata
+    Inherits IPluginMetadata
+End Interface

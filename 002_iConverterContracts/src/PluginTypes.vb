@@ -7,6 +7,10 @@ Public Enum PluginTypes
     ''' </summary>
     PostProcess
     ''' <summary>
+    ''' The same kind as PostProcess, under the name the program and the extension library use.
+    ''' </summary>
+    PostProcessing = PostProcess
+    ''' <summary>
     ''' отправка ISend
     ''' </summary>
     Send

@@ -1,6 +1,6 @@
 Imports Fluent
 
-Class MainWindow
+Partial Class MainWindow
     Inherits Fluent.RibbonWindow
 
     ''' <summary>

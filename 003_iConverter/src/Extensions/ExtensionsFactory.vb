@@ -71,6 +71,18 @@ Module ExtensionsFactory
         End Using
     End Function
 
+    ''' <summary>
+    ''' Reads an image from a URI or path, such as a pack URI.
+    ''' </summary>
+    Public Function TryGetImageSource(source As String) As System.Windows.Media.ImageSource
+        If String.IsNullOrEmpty(source) Then Return Nothing
+        Try
+            Return CType(_imageSourceConverter.ConvertFromString(source), ImageSource)
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
     Public Function TryGetImageSource(stream As IO.Stream) As System.Windows.Media.ImageSource
         If stream Is Nothing Then Return Nothing
         Dim BI As BitmapImage = Nothing

@@ -133,7 +133,15 @@ Namespace Extensions
         Friend Sub New(provider As Lazy(Of IPluginProvider, IPluginProviderMetadata))
             Me.New(provider, True)
         End Sub
-        
+
+        Friend Sub New(provider As Lazy(Of IPluginProvider, IPluginProviderMetadata), isEnabled As Boolean)
+            _provider = provider
+            _IsEnabled = isEnabled
+            _id = New Guid(Metadata.ID)
+            _version = New Version(Metadata.Version)
+            _icon = ExtensionsFactory.TryGetImageSource(Metadata.Icon)
+        End Sub
+
 #Region "IDisposable Support"
         Private disposedValue As Boolean ' 检测冗余的调用
 

@@ -44,7 +44,7 @@ Namespace Extensions
         Friend Sub New(provider As PluginProvider, plugin As Object)
             MyBase.New(provider, plugin)
             Me._plugin = plugin
-            Me._plugin = CType(plugin, IPostProcessingMetadata)
+            Me._metadata = CType(plugin, IPostProcessingMetadata)
         End Sub
 
 #Region "IDisposable Support"

@@ -40,7 +40,7 @@ Namespace Extensions
         Friend Sub New(provider As PluginProvider, plugin As Object)
             MyBase.new(provider, plugin)
             Me._plugin = CType(plugin, ISend)
-            Me._plugin = CType(plugin, ISendMetadata)
+            Me._metadata = CType(plugin, ISendMetadata)
         End Sub
 
 #Region "IDisposable Support"

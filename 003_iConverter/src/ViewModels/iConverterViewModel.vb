@@ -680,7 +680,7 @@ Namespace ViewModels
             Dim newdoc = ConvertDocumentFactory.CreateNew()
             ' Increment returns the new value, so with _num starting at 0 the first new document
             ' is "Test 1" and numbers keep rising for the life of the view model.
-            newdoc.Name = String.Format("Test {0}", Threading.Interlocked.Increment(_num))
+            newdoc.Name = String.Format("Test {0}", System.Threading.Interlocked.Increment(_num))
             _documentCollection.Add(newdoc)
 
             SetSelectDocument(newdoc)
