@@ -63,7 +63,8 @@ Namespace Core
         Private _Encodingdict As Dictionary(Of Encoding, Byte())
         Private Sub CreateDetectEncodingDict()
             _Encodingdict = New Dictionary(Of Encoding, Byte())
-            For Each econd In EncodingManager.UnicodeEncodingList
+            ' Longer preambles first: the UTF-32 LE mark FF FE 00 00 begins with the UTF-16 LE mark FF FE.
+            For Each econd In EncodingManager.UnicodeEncodingList.OrderByDescending(Function(x) x.GetPreamble.Length)
                 _Encodingdict.Add(econd, econd.GetPreamble)
             Next
         End Sub
@@ -95,8 +96,8 @@ Namespace Core
                 readed = fs.Read(buffer, 0, maxlen)
             End Using
 
-            ' The first entry whose preamble matches wins, so the order of entries matters where
-            ' one preamble begins another.
+            ' The first entry whose preamble matches wins; the entries are ordered so that a longer
+            ' preamble is tried before one that begins it.
             For Each keypare In _Encodingdict
                 If StartsWith(keypare.Value, buffer) Then
                     Return keypare.Key

@@ -247,8 +247,9 @@ Namespace ViewModels
         ''' </summary>
         Private _operatingProvider As New Dictionary(Of PluginProvider, Boolean)
         Private Sub UpdatePluginProviders()
-            ' Every provider disabled at this point is added. Nothing is removed from
-            ' DisabledPluginProviders here.
+            ' Every provider disabled at this point is added, and every enabled one is removed, so an
+            ' enabled provider starts enabled next time.
+            Me.CurrentSettings.DisabledPluginProviders.ExceptWith(From item In PluginsManager.Providers Where item.IsEnabled Select item.ID)
             Dim removes = From item In PluginsManager.Providers Where Not item.IsEnabled
             For Each provider In removes
                 Me.CurrentSettings.DisabledPluginProviders.Add(provider)

@@ -310,6 +310,8 @@ Namespace ViewModels
 
             _PostProcessingMenuItems = Nothing
             _PluginSendMenuItems = Nothing
+            _PluginProcessers = Nothing
+            _PluginSends = Nothing
 
             Notify("PostProcessingMenuItems")
             Notify("PluginProcessers")
