@@ -28,7 +28,7 @@ Public Class Ribbon
         DefaultStyleKeyProperty.OverrideMetadata(GetType(Ribbon), New FrameworkPropertyMetadata(GetType(Ribbon)))
     End Sub
 
-    Public Shared ReadOnly MenuProperty As DependencyProperty = DependencyProperty.Register("Menu", GetType(UIElement), GetType(Ribbon))
+    Public Shared ReadOnly MenuProperty As DependencyProperty = DependencyProperty.Register("Menu", GetType(UIElement), GetType(Ribbon), New PropertyMetadata(AddressOf OnMenuChanged))
     Public Property Menu As UIElement
         Get
             Return CType(GetValue(MenuProperty), UIElement)
@@ -36,6 +36,27 @@ Public Class Ribbon
         Set(value As UIElement)
             SetValue(MenuProperty, value)
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The Menu is a logical child, so names and bindings inside it resolve in the window.
+    ''' </summary>
+    Private Shared Sub OnMenuChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim ribbon = CType(d, Ribbon)
+        If e.OldValue IsNot Nothing Then ribbon.RemoveLogicalChild(e.OldValue)
+        If e.NewValue IsNot Nothing Then ribbon.AddLogicalChild(e.NewValue)
+    End Sub
+
+    Protected Overrides ReadOnly Property LogicalChildren As Collections.IEnumerator
+        Get
+            Dim children As New List(Of Object)
+            Dim inherited = MyBase.LogicalChildren
+            While inherited IsNot Nothing AndAlso inherited.MoveNext()
+                children.Add(inherited.Current)
+            End While
+            If Menu IsNot Nothing Then children.Add(Menu)
+            Return children.GetEnumerator()
+        End Get
     End Property
 
     Public ReadOnly Property ContextualGroups As New ObservableCollection(Of RibbonContextualTabGroup)
@@ -168,7 +189,7 @@ Public Class SplitButton
         ContextMenu.SetBinding(Controls.ItemsControl.ItemsSourceProperty, New Data.Binding("ItemsSource") With {.Source = Me})
     End Sub
 
-    Public Shared ReadOnly HeaderProperty As DependencyProperty = DependencyProperty.Register("Header", GetType(Object), GetType(SplitButton), New PropertyMetadata(AddressOf ShowHeader))
+    Public Shared ReadOnly HeaderProperty As DependencyProperty = Button.HeaderProperty.AddOwner(GetType(SplitButton))
     Public Property Header As Object
         Get
             Return GetValue(HeaderProperty)
@@ -178,7 +199,7 @@ Public Class SplitButton
         End Set
     End Property
 
-    Public Shared ReadOnly SizeDefinitionProperty As DependencyProperty = DependencyProperty.Register("SizeDefinition", GetType(String), GetType(SplitButton))
+    Public Shared ReadOnly SizeDefinitionProperty As DependencyProperty = Button.SizeDefinitionProperty.AddOwner(GetType(SplitButton))
     Public Property SizeDefinition As String
         Get
             Return CStr(GetValue(SizeDefinitionProperty))

@@ -6,20 +6,10 @@ Imports iConverter.Models
 ''' ConvertDocumentFactory.
 ''' </summary>
 Public Class DocumentTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "iConverterTests", Guid.NewGuid().ToString())
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(_folder, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Function WriteFile(name As String, bytes As Byte()) As String
-        Dim file = Path.Combine(_folder, name)
+        Dim file = Path.Combine(Folder, name)
         IO.File.WriteAllBytes(file, bytes)
         Return file
     End Function
@@ -53,7 +43,7 @@ Public Class DocumentTests
         Assert.Equal(Encoding.Default, ConvertDocumentFactory.CreateFromFile(file).ContentEncoding)
 
         Assert.Throws(Of ArgumentNullException)(Function() ConvertDocumentFactory.CreateFromFile(""))
-        Assert.Throws(Of ArgumentException)(Function() ConvertDocumentFactory.CreateFromFile(Path.Combine(_folder, "missing.txt")))
+        Assert.Throws(Of ArgumentException)(Function() ConvertDocumentFactory.CreateFromFile(Path.Combine(Folder, "missing.txt")))
     End Sub
 
     <Fact>
@@ -104,14 +94,14 @@ Public Class DocumentTests
     Public Sub SaveAsWritesTheOtherFileAndRenamesTheDocument()
         Dim doc = ConvertDocumentFactory.CreateNew()
         doc.Content = "text"
-        Dim target = Path.Combine(_folder, "as.txt")
+        Dim target = Path.Combine(Folder, "as.txt")
 
         doc.SaveToFile(False, target)
         Assert.Equal(WithPreamble(EncodingManager.UTF8, "text"), IO.File.ReadAllBytes(target))
         Assert.Equal(target, doc.FileName)
         Assert.Equal("as.txt", doc.Name)
 
-        Dim advanced = Path.Combine(_folder, "adv.txt")
+        Dim advanced = Path.Combine(Folder, "adv.txt")
         doc.SaveToFileWithEncoding(False, advanced, EncodingManager.UTF32LittleEndian)
         Assert.Equal(WithPreamble(EncodingManager.UTF32LittleEndian, "text"), IO.File.ReadAllBytes(advanced))
         Assert.Equal("adv.txt", doc.Name)

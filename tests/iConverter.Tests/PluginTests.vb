@@ -9,17 +9,7 @@ Imports SamplePlugin
 ''' types, which Mono cannot load, so these go through the contracts they call.
 ''' </summary>
 Public Class PluginTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "iConverterTests", Guid.NewGuid().ToString())
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(_folder, True)
-    End Sub
+    Inherits TempFolderTest
 
     ''' <summary>
     ''' Imports the providers the way ExtensionsManager does.
@@ -49,7 +39,7 @@ Public Class PluginTests
     End Function
 
     Private Function OpenDocument(text As String) As Models.ConvertDocument
-        Dim file = Path.Combine(_folder, "doc.txt")
+        Dim file = Path.Combine(Folder, "doc.txt")
         IO.File.WriteAllText(file, text, EncodingManager.UTF8)
         Return ConvertDocumentFactory.CreateFromFile(file)
     End Function
@@ -85,7 +75,7 @@ Public Class PluginTests
     Public Sub SendWritesTheDocumentInItsDestinationEncodingIntoTheSettingsFolder()
         Dim provider = LoadProvider().Value
         Dim send = Assert.IsAssignableFrom(Of ISend)(provider.GetPlugins().Single(Function(p) p.PluginType = PluginTypes.Send))
-        Dim target = Path.Combine(_folder, "sent")
+        Dim target = Path.Combine(Folder, "sent")
         CType(provider.GetSettings(), SampleSettings).SendFolder = target
         Dim doc = OpenDocument("text")
         doc.DestinationEncoding = EncodingManager.UnicodeLittleEndian
