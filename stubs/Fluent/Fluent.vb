@@ -65,7 +65,7 @@ End Class
 Public Class RibbonContextualTabGroup
     Inherits Controls.Label
 
-    Public Shared ReadOnly HeaderProperty As DependencyProperty = DependencyProperty.Register("Header", GetType(Object), GetType(RibbonContextualTabGroup), New PropertyMetadata(AddressOf ShowHeader))
+    Public Shared ReadOnly HeaderProperty As DependencyProperty = Button.HeaderProperty.AddOwner(GetType(RibbonContextualTabGroup))
     Public Property Header As Object
         Get
             Return GetValue(HeaderProperty)
