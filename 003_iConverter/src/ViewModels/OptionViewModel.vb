@@ -295,7 +295,7 @@ Namespace ViewModels
             ' The display order, as arranged by the move commands, becomes the stored order. Only
             ' the first selected processing of each checked item is stored. A checked item with
             ' none selected adds nothing.
-            Dim lstPP = From pp In _PluginPostProcessings Where pp.IsChecked Select pp.Item
+            Dim lstPP = From pp In PluginPostProcessings Where pp.IsChecked Select pp.Item
             For Each pp In lstPP
                 For Each proc In pp.Processings
                     If proc.isSelected Then

@@ -91,6 +91,8 @@ Namespace ViewModels
 
             Notify("SourceEncodingList")
             Notify("DestinationEncodingList")
+            Notify("SelectDocumentSourceEncoding")
+            Notify("SelectDocumentDestinationEncoding")
         End Sub
 
 #End Region
@@ -163,8 +165,9 @@ Namespace ViewModels
 
             End Get
             Set(value As Encoding)
-                ' With no selection the assignment is silently dropped.
-                If IsSelectDocument Then
+                ' With no selection, or no value (a ComboBox whose list is being refilled), the
+                ' assignment is silently dropped.
+                If IsSelectDocument AndAlso value IsNot Nothing Then
                     SelectDocument.SourceEncoding = value
                 End If
             End Set
@@ -179,7 +182,7 @@ Namespace ViewModels
                 End If
             End Get
             Set(value As Encoding)
-                If IsSelectDocument Then
+                If IsSelectDocument AndAlso value IsNot Nothing Then
                     SelectDocument.DestinationEncoding = value
                 End If
             End Set
