@@ -881,7 +881,10 @@ Namespace ViewModels
             ' CheckCanRun is tested again because the CanExecute result may be stale when the
             ' command runs.
             If IsSelectDocument AndAlso send IsNot Nothing AndAlso send.CheckCanRun Then
-                send.SendTo(SelectDocument)
+                ' A document that is not from a file is saved through Save As first. A cancelled
+                ' dialog sends nothing.
+                If Not ConvertDocumentFactory.IsFromFile(SelectDocument) Then SaveAsDocument(SelectDocument)
+                If ConvertDocumentFactory.IsFromFile(SelectDocument) Then send.SendTo(SelectDocument)
 
             End If
             e.Handled = True
