@@ -26,9 +26,10 @@ Partial Public Class AboutWindow
 
     ''' <summary>
     ''' A FlowDocument can belong to only one viewer at a time. Because the document is shared, it
-    ''' has to be detached here before another AboutWindow binds it.
+    ''' has to be detached here, on OK or however the window closes, before another AboutWindow
+    ''' binds it.
     ''' </summary>
-    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOK.Click
+    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click, MyBase.Closed
         ' Documents must be removed before a FlowDocumentScrollViewer is finalized.
         ' The FlowDocumentScrollViewer implement IDisposable. But currently no solution to reset it's Disposed state. So...
         Me.ViewerCopyright.Document = Nothing

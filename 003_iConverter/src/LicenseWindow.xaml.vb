@@ -21,9 +21,9 @@ Public Class LicenseWindow
         Me.reader.Document = LicenseDocument
     End Sub
 
-    Private Sub btnOK_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnOK.Click
-        ' A FlowDocument can have only one host. Detaching it lets the next window show the shared
-        ' document.
+    Private Sub btnOK_Click(sender As System.Object, e As System.EventArgs) Handles btnOK.Click, MyBase.Closed
+        ' A FlowDocument can have only one host. Detaching it on OK, or however the window closes,
+        ' lets the next window show the shared document.
         reader.Document = Nothing
     End Sub
 End Class

@@ -32,6 +32,8 @@ Public Class SettingsTests
             .isSkipUnicodeConversion = False
             .isBatchConvertAfterAutoClose = True
             .isAutoUsePostProcessings = True
+            .KnowFileExtensions.Add(".md")
+            .NotbeOpendFileExtensions.Remove(".zip")
         End With
         SettingManager.Save()
 
@@ -42,6 +44,8 @@ Public Class SettingsTests
             Assert.Equal(entry.SelectProcesserID, .UsePostProcessings.Single().SelectProcesserID)
             Assert.True(.isBackupSaveDocument AndAlso .isUseAdvancedDestinationEncodingList AndAlso .isBatchConvertAfterAutoClose AndAlso .isAutoUsePostProcessings)
             Assert.False(.isSkipUnicodeConversion)
+            Assert.Contains(".md", .KnowFileExtensions.Cast(Of String))
+            Assert.DoesNotContain(".zip", .NotbeOpendFileExtensions.Cast(Of String))
         End With
 
         Global.iConverter.My.MySettings.Default.Reset()
@@ -81,6 +85,8 @@ Public Class SettingsTests
         Assert.True(FileExtensionManager.IsKnowFileExtension("notes.txt"))
         Assert.False(FileExtensionManager.IsKnowFileExtension("setup.exe"))
         Assert.True(FileExtensionManager.IsNotbeOpendFileExtension("setup.exe"))
+        Assert.True(FileExtensionManager.IsKnowFileExtension("NOTES.TXT"))
+        Assert.True(FileExtensionManager.IsNotbeOpendFileExtension("Setup.EXE"))
         Assert.False(FileExtensionManager.IsNotbeOpendFileExtension("photo.unknown"))
         Assert.False(FileExtensionManager.IsKnowFileExtension("photo.unknown"))
         Assert.False(FileExtensionManager.IsKnowFileExtension("README"))

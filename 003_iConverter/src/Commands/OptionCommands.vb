@@ -23,7 +23,7 @@ Namespace Commands
             End Get
         End Property
 
-        Private _ResetCommand As New RoutedUICommand("重置", "Reset", GetType(PluginSettingsCommands))
+        Private _ResetCommand As New RoutedUICommand("重置", "Reset", GetType(OptionCommands))
         Public ReadOnly Property ResetCommand As RoutedUICommand
             Get
                 Return _ResetCommand

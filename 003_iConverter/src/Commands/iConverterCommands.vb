@@ -41,7 +41,7 @@ Namespace Commands
         ''' <summary>BatchConvert command.
         ''' <para>Title:    BatchConvert</para>
         ''' </summary>
-        Private _BatchConvertCommand As New RoutedUICommand("批量转换", "Convert", GetType(iConverterCommands))
+        Private _BatchConvertCommand As New RoutedUICommand("批量转换", "BatchConvert", GetType(iConverterCommands))
 
         Public ReadOnly Property BatchConvertCommand As RoutedUICommand
             Get

@@ -77,9 +77,9 @@ Namespace Core
         Private Function CheckExtensionContains(filename As String, collection As System.Configuration.CommaDelimitedStringCollection) As Boolean
             If String.IsNullOrEmpty(filename) = False Then
                 ' GetExtension keeps the leading dot, e.g. ".txt", so collection entries need it
-                ' too. Null, empty or extensionless names return False.
+                ' too. Case is ignored. Null, empty or extensionless names return False.
                 Dim extension = Path.GetExtension(filename)
-                If String.IsNullOrEmpty(extension) = False AndAlso collection.Contains(extension) Then
+                If String.IsNullOrEmpty(extension) = False AndAlso collection.Cast(Of String).Contains(extension, StringComparer.OrdinalIgnoreCase) Then
                     Return True
                 End If
             End If

@@ -234,6 +234,8 @@ Public Module PluginsManager
     Private Sub DeinitializePluginProvider(item As Extensions.PluginProvider)
 
         If item.CanConfigure Then DictSettingsProvider.Remove(item.ID)
+        ' A disabled provider has no plugins, so disabling it again changes nothing.
+        If item.Plugins Is Nothing Then Exit Sub
         For Each cb In item.Plugins
             Select Case cb.PluginType
                 Case PluginTypes.PostProcessing

@@ -63,6 +63,8 @@ Module SettingManager
         ' _settings is Nothing.
         With _settings
             My.Settings.SelectEncodings = .EncodingList
+            My.Settings.FileExtensions = .KnowFileExtensions.ToString
+            My.Settings.NotbeOpendFileExtensions = .NotbeOpendFileExtensions.ToString
             '禁用插件
             My.Settings.DisabledPluginProviders = .DisabledPluginProviders
             '后期处理

@@ -97,6 +97,8 @@ Module ExtensionsFactory
             ' A frozen image can be used from threads other than the one that created it.
             BI.Freeze() '指示 Freezable 对象应被冻结，并失去其更改通知支持。
         Catch ex As Exception
+            ' Data that does not decode gives no image.
+            Return Nothing
         End Try
         Return BI
     End Function

@@ -70,10 +70,12 @@ Public Class ExtensionsManager : Implements IDisposable
         ' dispose the container that owns them.
         If Me.disposedValue = False Then
             If disposing Then
-                For Each pp In _providers
-                    pp.Dispose()
-                Next
-                Me.Providers.Clear()
+                If _providers IsNot Nothing Then
+                    For Each pp In _providers
+                        pp.Dispose()
+                    Next
+                    Me.Providers.Clear()
+                End If
                 If _container IsNot Nothing AndAlso Me.PluginProviders IsNot Nothing Then
                     _container.ReleaseExports(Me.PluginProviders)
                     If Me.PluginProviders Is Nothing Then

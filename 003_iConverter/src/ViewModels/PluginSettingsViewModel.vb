@@ -27,10 +27,10 @@ Namespace ViewModels
             If Not Me.disposedValue Then
                 If disposing Then
                     If _win IsNot Nothing Then
-                        ' Detaches the configurator view from the window before the window is
-                        ' closed.
+                        ' Detaches the configurator view from the window. The window is closed
+                        ' here only when Close has not already closed it or found it closing.
                         _win.SettingsView.Content = Nothing
-                        _win.Close()
+                        If _isAskClosing Then _win.Close()
                     End If
                 End If
                 Me._configurator = Nothing
@@ -164,8 +164,9 @@ Namespace ViewModels
                 e.Cancel = True
             Else
                 e.Cancel = False
-                ' The window is already closing, so the direct Close call is skipped and only the
-                ' teardown runs.
+                ' Discarded edits are dropped as Cancel drops them. The window is already closing,
+                ' so the direct Close call is skipped and only the teardown runs.
+                Me.CurrentSettings.Reload()
                 Close(True)
             End If
         End Sub

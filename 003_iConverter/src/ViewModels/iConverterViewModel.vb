@@ -716,7 +716,8 @@ Namespace ViewModels
 
         ''' <summary>
         ''' Returns None for an unchanged document, Yes or No after the prompt, and Cancel when the
-        ''' user aborts. Only on Cancel does the document stay in the collection.
+        ''' user aborts or cancels the Save As that Yes opens. Only on Cancel does the document stay
+        ''' in the collection.
         ''' </summary>
         Private Function CloseDoucment(doc As ConvertDocument) As MessageBoxResult
             Dim userresult As MessageBoxResult = MessageBoxResult.None
@@ -725,6 +726,7 @@ Namespace ViewModels
                 Select Case userresult
                     Case MessageBoxResult.Yes
                         SaveDocument(doc)
+                        If doc.IsChanged Then Return MessageBoxResult.Cancel
                     Case MessageBoxResult.No
                         'empty!
                     Case MessageBoxResult.Cancel
