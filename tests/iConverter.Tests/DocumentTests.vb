@@ -126,6 +126,6 @@ Public Class DocumentTests
         Assert.True(doc.IsChanged)
         Assert.Same(Encoding.UTF8, doc.ContentEncoding)
 
-        Assert.Equal("Grüße", EncodingConverter.ReDncoding(latin1.GetString(Encoding.UTF8.GetBytes("Grüße")), latin1, Encoding.UTF8))
+        Assert.Equal("Grüße", EncodingConverter.ReEncoding(latin1.GetString(Encoding.UTF8.GetBytes("Grüße")), latin1, Encoding.UTF8))
     End Sub
 End Class

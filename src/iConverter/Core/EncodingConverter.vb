@@ -58,7 +58,7 @@ Namespace Core
                     If doc.IsChanged = False AndAlso ConvertDocumentFactory.IsFromFile(doc) Then
                         ConvertDocumentFactory.ReOpen(doc)
                     Else
-                        doc.Content = ReDncoding(doc.Content, doc.ContentEncoding, doc.SourceEncoding)
+                        doc.Content = ReEncoding(doc.Content, doc.ContentEncoding, doc.SourceEncoding)
                     End If
                 End If
             End If
@@ -94,7 +94,7 @@ Namespace Core
 
         Friend Shared Function GetBytes(encode As System.Text.Encoding, str As String) As Byte()
             If encode Is Nothing Then Throw New ArgumentNullException
-            ' Whitespace-only text counts as empty: it yields no bytes, and ReDncoding turns it
+            ' Whitespace-only text counts as empty: it yields no bytes, and ReEncoding turns it
             ' into String.Empty.
             If String.IsNullOrEmpty(str) OrElse String.IsNullOrWhiteSpace(str) Then
                 Return New Byte() {} '返回的空数组
@@ -102,7 +102,7 @@ Namespace Core
             Return encode.GetBytes(str)
         End Function
 
-        Friend Shared Function ReDncoding(str As String, strEncode As System.Text.Encoding, encode As System.Text.Encoding) As String
+        Friend Shared Function ReEncoding(str As String, strEncode As System.Text.Encoding, encode As System.Text.Encoding) As String
             If encode Is Nothing OrElse strEncode Is Nothing Then Throw New ArgumentNullException
             If String.IsNullOrEmpty(str) OrElse String.IsNullOrWhiteSpace(str) Then
                 Return String.Empty

@@ -607,7 +607,7 @@ Namespace ViewModels
 
             If SettingManager.Settings.isBatchConvertAfterAutoClose Then
                 For Each doc As ConvertDocument In willcloselist
-                    CloseDoucment(doc)
+                    CloseDocument(doc)
                 Next
             End If
 
@@ -709,7 +709,7 @@ Namespace ViewModels
 
             If canclose Then
                 Dim doc = If(e.Parameter Is Nothing, SelectDocument, DirectCast(e.Parameter, ConvertDocument))
-                CloseDoucment(doc)
+                CloseDocument(doc)
                 e.Handled = True
             End If
         End Sub
@@ -719,7 +719,7 @@ Namespace ViewModels
         ''' user aborts or cancels the Save As that Yes opens. Only on Cancel does the document stay
         ''' in the collection.
         ''' </summary>
-        Private Function CloseDoucment(doc As ConvertDocument) As MessageBoxResult
+        Private Function CloseDocument(doc As ConvertDocument) As MessageBoxResult
             Dim userresult As MessageBoxResult = MessageBoxResult.None
             If doc.IsChanged Then
                 userresult = MessageBox.Show(String.Format("文档 {0} 已经修改，请问是否保存？", doc.Name), "询问", MessageBoxButton.YesNoCancel, MessageBoxImage.Question, MessageBoxResult.Yes)
@@ -854,10 +854,10 @@ Namespace ViewModels
         End Sub
 
         Private Function CloseAllDocument() As MessageBoxResult
-            ' CloseDoucment removes the document it closes, so index 0 is always the next one. A
+            ' CloseDocument removes the document it closes, so index 0 is always the next one. A
             ' Cancel stops the loop and leaves that document and every later one open.
             While DocumentCollection.Count <> 0
-                Dim canclose = CloseDoucment(DocumentCollection(0))
+                Dim canclose = CloseDocument(DocumentCollection(0))
                 If canclose = MessageBoxResult.Cancel Then
                     Return canclose
                 End If
