@@ -17,8 +17,7 @@ Namespace Core
                 Throw New InvalidOperationException
             End If
 
-            Dim str = My.Computer.FileSystem.ReadAllText(doc.FileName, doc.SourceEncoding)
-            doc.Content = str
+            doc.Content = My.Computer.FileSystem.ReadAllText(doc.FileName, doc.SourceEncoding)
         End Sub
 
         ''' <summary>

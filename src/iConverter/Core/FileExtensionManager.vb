@@ -49,8 +49,7 @@ Namespace Core
             ' Always appended last, giving a *.* pattern that matches all files.
             types.Add(".*")
             Dim filterstrings = types.Select(AddressOf GetFilterString)
-            Dim filterstr = String.Join("|", filterstrings)
-            Return filterstr
+            Return String.Join("|", filterstrings)
         End Function
 
         ''' <summary>

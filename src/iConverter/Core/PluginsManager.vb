@@ -136,11 +136,10 @@ Public Module PluginsManager
                                ' among themselves.
                                Return Integer.MaxValue
                            End Function
-            Dim result = From item In DictPostProcessing.Values
-                         Let Index = getIndex(item.ID)
-                         Order By Index
-                         Select item
-            Return result
+            Return From item In DictPostProcessing.Values
+                   Let Index = getIndex(item.ID)
+                   Order By Index
+                   Select item
         End Get
     End Property
 

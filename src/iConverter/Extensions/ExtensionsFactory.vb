@@ -15,8 +15,7 @@ Module ExtensionsFactory
         ' Combines provider ID and plugin ID, for example "{providerID}.{pluginID}". All
         ' processers of one post-processing share it, and different post-processings never
         ' collide.
-        Dim result = String.Format("{0}.{1}", plugin.Provider.ID, plugin.ID)
-        Return result
+        Return String.Format("{0}.{1}", plugin.Provider.ID, plugin.ID)
     End Function
 
     ''' <summary>
@@ -27,8 +26,7 @@ Module ExtensionsFactory
         '“id1.id2”
         Dim groupName = GetGroupName(plugin)
         For Each p In ips
-            Dim pi = New Processer(groupName, plugin, p)
-            result.Add(pi)
+            result.Add(New Processer(groupName, plugin, p))
         Next
         Return result
     End Function
@@ -54,9 +52,8 @@ Module ExtensionsFactory
     ''' 获取PluginProvider
     ''' </summary>
     Public Function GetPluginProviders(ByVal providers As List(Of Lazy(Of Contracts.IPluginProvider, Contracts.IPluginProviderMetadata))) As List(Of PluginProvider)
-        Dim ge = From p In providers
-             Select New PluginProvider(p)
-        Return ge.ToList
+        Return (From p In providers
+                Select New PluginProvider(p)).ToList
     End Function
 
     Public Function TryGetImageSource(bitmap As Bitmap) As System.Windows.Media.ImageSource

@@ -156,8 +156,7 @@ Namespace ViewModels
             ' Fixed entries count too, because CreateCanNotCheck marks them checked. They never
             ' change, so only user checks move the total. For example, 5 fixed items plus 2 saved
             ' encodings give 7.
-            Dim currentCount = Aggregate ci In EncodingList.AsParallel() Into Count(ci.IsChecked)
-            Return currentCount
+            Return Aggregate ci In EncodingList.AsParallel() Into Count(ci.IsChecked)
         End Function
 
         ''' <summary>
@@ -206,12 +205,10 @@ Namespace ViewModels
         ''' </summary>
         Private Sub CreateEncodingList()
             Dim tmp As New List(Of CheckableItem(Of Encoding))
-            Dim dec = CheckableItem(Of Encoding).CreateCanNotCheck(EncodingManager.DefaultEncoding)
-            tmp.Add(dec)
+            tmp.Add(CheckableItem(Of Encoding).CreateCanNotCheck(EncodingManager.DefaultEncoding))
             Dim uc = From e In EncodingManager.UnicodeEncodingList Select CheckableItem(Of Encoding).CreateCanNotCheck(e)
             tmp.AddRange(uc)
-            Dim ue7 = CheckableItem(Of Encoding).CreateCanNotCheck(EncodingManager.UTF7)
-            tmp.Add(ue7)
+            tmp.Add(CheckableItem(Of Encoding).CreateCanNotCheck(EncodingManager.UTF7))
             Dim ul = From e In Me.CurrentSettings.EncodingList Select CheckableItem(Of Encoding).CreateCanCheck(e, True)
             tmp.AddRange(ul)
             Dim al = From e In EncodingManager.AllEncodings
@@ -235,8 +232,7 @@ Namespace ViewModels
             End Get
         End Property
         Private Sub CreatePluginProvidersList()
-            Dim list = PluginsManager.Providers
-            _PluginProviders = New ObservableCollection(Of PluginProvider)(list)
+            _PluginProviders = New ObservableCollection(Of PluginProvider)(PluginsManager.Providers)
         End Sub
 
         ''' <summary>
@@ -285,8 +281,7 @@ Namespace ViewModels
                     pp.IsChecked = True
                 End If
             Next
-            Dim piObs = New ObservableCollection(Of CheckableItem(Of PostProcessing))(ppls)
-            _PluginPostProcessings = piObs
+            _PluginPostProcessings = New ObservableCollection(Of CheckableItem(Of PostProcessing))(ppls)
         End Sub
 
         Private Sub UpdateUsePluginPostProcessings()

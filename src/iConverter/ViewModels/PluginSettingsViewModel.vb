@@ -51,8 +51,7 @@ Namespace ViewModels
         ''' Builds a new window for the provider and blocks until it closes.
         ''' </summary>
         Public Shared Function ShowPluginSettingsDialog(provider As PluginProvider) As Boolean?
-            Dim vm = New PluginSettingsViewModel(provider)
-            Return vm.ShowDialog()
+            Return New PluginSettingsViewModel(provider).ShowDialog()
         End Function
 
         Public Sub New(provider As PluginProvider)

@@ -289,8 +289,7 @@ Namespace ViewModels
 
 
         Private Sub CreatePluginPostProcessingsList()
-            Dim newvalue = PluginsManager.Processers
-            _PluginProcessers = New ObservableCollection(Of Processer)(newvalue)
+            _PluginProcessers = New ObservableCollection(Of Processer)(PluginsManager.Processers)
         End Sub
 #End Region
 
@@ -373,8 +372,7 @@ Namespace ViewModels
         End Property
 
         Private Sub CreatePluginSendsList()
-            Dim newvalue = PluginsManager.Sends
-            _PluginSends = New ObservableCollection(Of Send)(newvalue)
+            _PluginSends = New ObservableCollection(Of Send)(PluginsManager.Sends)
         End Sub
 
 
@@ -412,12 +410,9 @@ Namespace ViewModels
             ' Each dropped path goes through OpenDocument separately. Paths that are not existing
             ' files, directories included, are skipped without a message.
             If data IsNot Nothing AndAlso data.ContainsFileDropList() Then
-                Dim result = data.GetFileDropList()
-                Dim enumerator = result.GetEnumerator()
-                While enumerator.MoveNext()
-                    Dim item As String = enumerator.Current
+                For Each item As String In data.GetFileDropList()
                     OpenDocument(item)
-                End While
+                Next
             End If
         End Sub
 
@@ -634,8 +629,7 @@ Namespace ViewModels
         Private Sub OnExecuteOpen(sender As Object, e As ExecutedRoutedEventArgs)
             Dim openFile = New Microsoft.Win32.OpenFileDialog With {.DefaultExt = ".txt", .Filter = FileExtensionManager.Filter}
             If openFile.ShowDialog().GetValueOrDefault() Then
-                Dim filename As String = openFile.FileName
-                OpenDocument(filename)
+                OpenDocument(openFile.FileName)
             End If
 
             e.Handled = True
@@ -750,8 +744,7 @@ Namespace ViewModels
         Private Sub OnExecuteSave(sender As Object, e As ExecutedRoutedEventArgs)
             ' An unchanged document is not written, and the command is then left unhandled.
             If IsSelectDocument AndAlso SelectDocument.IsChanged Then
-                Dim document = SelectDocument
-                SaveDocument(document)
+                SaveDocument(SelectDocument)
 
                 e.Handled = True
             End If
@@ -764,8 +757,7 @@ Namespace ViewModels
 
         Private Sub OnExecuteSaveAs(sender As Object, e As ExecutedRoutedEventArgs)
             If IsSelectDocument Then
-                Dim document = SelectDocument
-                SaveAsDocument(document)
+                SaveAsDocument(SelectDocument)
 
                 e.Handled = True
             End If
@@ -780,8 +772,7 @@ Namespace ViewModels
 
         Private Sub OnExecuteSaveADV(sender As Object, e As ExecutedRoutedEventArgs)
             If IsSelectDocument AndAlso e.Parameter IsNot Nothing AndAlso TypeOf e.Parameter Is Encoding Then
-                Dim document = SelectDocument
-                SaveAsDocument(document, DirectCast(e.Parameter, Encoding))
+                SaveAsDocument(SelectDocument, DirectCast(e.Parameter, Encoding))
 
                 e.Handled = True
             End If
